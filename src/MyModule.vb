@@ -5,6 +5,7 @@ Imports System.Text
 Module MyModule
 
     Sub Main()
+        Encoding.RegisterProvider(CodePagesEncodingProvider.Instance)
         Dim PortNumber As Int32 = 50000
         Dim Args As String() = Environment.GetCommandLineArgs()
         If (Args.Length = 2) Then
