@@ -41,56 +41,61 @@ Module MyModule
                 Console.WriteLine("-----------------------------")
 
                 DataString = ""
-                Dim Stm As NetworkStream = Client.GetStream()
-                'データを受信する
-                Dim ReadLength As Int32 = Stm.Read(ClientData, 0, ClientData.Length)
-                Console.WriteLine("== data length : " & ReadLength.ToString() & " ==")
-
-                While (ReadLength <> 0)
-
-                    Console.Write(System.Text.Encoding.UTF8.GetString(ClientData, 0, ReadLength))
-
-                    For i As Integer = 0 To ReadLength - 1
-                        If (ClientData(i) = &HD) Then
-                            Continue For
-                        ElseIf (ClientData(i) = &HA) Then
-
-                            Dim sp As String() = DataString.Split(" "c)
-                            If (sp(0) = "GET") Then
-                                Commnad = sp(1).Substring(1)
-                            End If
-                            If (Commnad = "quit") Then
-                                Quit = True
-                            End If
-
-                            DataString = ""
-                        Else
-                            DataString &= System.Text.Encoding.ASCII.GetString(ClientData, i, 1)
-                        End If
-
-                    Next i
-
-
-                    System.Threading.Thread.Sleep(300)
-
-                    If (Stm.DataAvailable) Then
-                        ReadLength = Stm.Read(ClientData, 0, ClientData.Length)
-                    Else
-                        ReadLength = 0
-                    End If
-
-                    If (ReadLength = 0) Then
-                        Console.WriteLine("== data end ==")
-                        Dim resp() As Byte = System.Text.Encoding.GetEncoding(932).GetBytes(CommandHeader & Commnad & " ----- OK" & vbCrLf)
-                        Stm.Write(resp, 0, resp.Length)
-                        Commnad = ""
-                        Exit While
-                    End If
+                Try
+                    Dim Stm As NetworkStream = Client.GetStream()
+                    'データを受信する
+                    Dim ReadLength As Int32 = Stm.Read(ClientData, 0, ClientData.Length)
                     Console.WriteLine("== data length : " & ReadLength.ToString() & " ==")
 
-                End While
+                    While (ReadLength <> 0)
 
-                Client.Close()
+                        Console.Write(System.Text.Encoding.UTF8.GetString(ClientData, 0, ReadLength))
+
+                        For i As Integer = 0 To ReadLength - 1
+                            If (ClientData(i) = &HD) Then
+                                Continue For
+                            ElseIf (ClientData(i) = &HA) Then
+
+                                Dim sp As String() = DataString.Split(" "c)
+                                If (sp(0) = "GET" AndAlso sp.Length > 1 AndAlso sp(1) <> "") Then
+                                    Commnad = sp(1).Substring(1)
+                                End If
+                                If (Commnad = "quit") Then
+                                    Quit = True
+                                End If
+
+                                DataString = ""
+                            Else
+                                DataString &= System.Text.Encoding.ASCII.GetString(ClientData, i, 1)
+                            End If
+
+                        Next i
+
+
+                        System.Threading.Thread.Sleep(300)
+
+                        If (Stm.DataAvailable) Then
+                            ReadLength = Stm.Read(ClientData, 0, ClientData.Length)
+                        Else
+                            ReadLength = 0
+                        End If
+
+                        If (ReadLength = 0) Then
+                            Console.WriteLine("== data end ==")
+                            Dim resp() As Byte = System.Text.Encoding.GetEncoding(932).GetBytes(CommandHeader & Commnad & " ----- OK" & vbCrLf)
+                            Stm.Write(resp, 0, resp.Length)
+                            Commnad = ""
+                            Exit While
+                        End If
+                        Console.WriteLine("== data length : " & ReadLength.ToString() & " ==")
+
+                    End While
+                Catch e As IO.IOException
+                    Console.WriteLine("IOException: {0}", e)
+                    Commnad = ""
+                Finally
+                    Client.Close()
+                End Try
                 If (Quit = True) Then
                     Exit While
                 End If
@@ -100,7 +105,7 @@ Module MyModule
 
             Console.WriteLine("SocketException: {0}", e)
         Finally
-            Listener.Stop()
+            Listener?.Stop()
 
         End Try
 

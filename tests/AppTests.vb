@@ -40,10 +40,10 @@ Public Class AppTests
         End Using
     End Sub
 
-    Private Shared Function Send(Port As Integer, Command As String) As String
+    Private Shared Function Send(Port As Integer, RequestLine As String) As String
         Using Client As New TcpClient("127.0.0.1", Port) With {.ReceiveTimeout = 10000}
             Dim Stm = Client.GetStream()
-            Dim Request = Encoding.ASCII.GetBytes("GET /" & Command & " HTTP/1.1" & vbCrLf & "Host: localhost" & vbCrLf & vbCrLf)
+            Dim Request = Encoding.ASCII.GetBytes(RequestLine & vbCrLf & "Host: localhost" & vbCrLf & vbCrLf)
             Stm.Write(Request, 0, Request.Length)
             Return New IO.StreamReader(Stm, Encoding.ASCII).ReadToEnd()
         End Using
@@ -63,15 +63,22 @@ Public Class AppTests
     <Fact>
     Public Sub AnswersEachRequestWithItsCommand()
         ReadUntil(Start("50102"), "Waiting")
-        Assert.Equal("HTTP/1.1 200 OK" & vbCrLf & "Expires: -1" & vbCrLf & vbCrLf & "response:OK" & vbCrLf & "hello ----- OK" & vbCrLf, Send(50102, "hello"))
-        Assert.EndsWith(vbCrLf & "second ----- OK" & vbCrLf, Send(50102, "second"))
+        Assert.Equal("HTTP/1.1 200 OK" & vbCrLf & "Expires: -1" & vbCrLf & vbCrLf & "response:OK" & vbCrLf & "hello ----- OK" & vbCrLf, Send(50102, "GET /hello HTTP/1.1"))
+        ' A request line without a path gets an empty command.
+        Assert.EndsWith(vbCrLf & " ----- OK" & vbCrLf, Send(50102, "GET"))
+        Assert.EndsWith(vbCrLf & " ----- OK" & vbCrLf, Send(50102, "GET "))
+        ' A client that resets its connection leaves the program waiting for the next one.
+        Using Client As New TcpClient("127.0.0.1", 50102) With {.LingerState = New LingerOption(True, 0)}
+            Client.Client.Send(Encoding.ASCII.GetBytes("GET /reset HTTP/1.1" & vbCrLf))
+        End Using
+        Assert.EndsWith(vbCrLf & "second ----- OK" & vbCrLf, Send(50102, "GET /second HTTP/1.1"))
     End Sub
 
     <Fact>
     Public Sub QuitIsAnsweredThenEnds()
         Dim App = Start("50103")
         ReadUntil(App, "Waiting")
-        Assert.EndsWith(vbCrLf & "quit ----- OK" & vbCrLf, Send(50103, "quit"))
+        Assert.EndsWith(vbCrLf & "quit ----- OK" & vbCrLf, Send(50103, "GET /quit HTTP/1.1"))
         Assert.True(App.WaitForExit(10000))
         Assert.Equal(0, App.ExitCode)
     End Sub
