@@ -19,7 +19,7 @@ Module MyModule
 
         Dim Listener As TcpListener = Nothing
 
-        Dim Commnad As String = ""
+        Dim Command As String = ""
         Dim CommandHeader As String = "HTTP/1.1 200 OK" & vbCrLf & _
                             "Expires: -1" & vbCrLf & vbCrLf & _
                             "response:OK" & vbCrLf
@@ -58,9 +58,9 @@ Module MyModule
 
                                 Dim sp As String() = DataString.Split(" "c)
                                 If (sp(0) = "GET" AndAlso sp.Length > 1 AndAlso sp(1) <> "") Then
-                                    Commnad = sp(1).Substring(1)
+                                    Command = sp(1).Substring(1)
                                 End If
-                                If (Commnad = "quit") Then
+                                If (Command = "quit") Then
                                     Quit = True
                                 End If
 
@@ -82,9 +82,9 @@ Module MyModule
 
                         If (ReadLength = 0) Then
                             Console.WriteLine("== data end ==")
-                            Dim resp() As Byte = System.Text.Encoding.GetEncoding(932).GetBytes(CommandHeader & Commnad & " ----- OK" & vbCrLf)
+                            Dim resp() As Byte = System.Text.Encoding.GetEncoding(932).GetBytes(CommandHeader & Command & " ----- OK" & vbCrLf)
                             Stm.Write(resp, 0, resp.Length)
-                            Commnad = ""
+                            Command = ""
                             Exit While
                         End If
                         Console.WriteLine("== data length : " & ReadLength.ToString() & " ==")
@@ -92,7 +92,7 @@ Module MyModule
                     End While
                 Catch e As IO.IOException
                     Console.WriteLine("IOException: {0}", e)
-                    Commnad = ""
+                    Command = ""
                 Finally
                     Client.Close()
                 End Try
